@@ -78,6 +78,7 @@ Public Class EfficiencyChart
     ''' </summary>
     Private Sub EfficiencyChart_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
+            GetLanguage()
             m_EnterTime = Now
             RefreshChartData()
         Catch ex As Exception
