@@ -95,7 +95,9 @@ Public Class ChartTests
         Assert.Equal({"Hour", "Units Produced"}, {graph.XAxis.Title.Text, graph.YAxis.Title.Text})
         Assert.True(graph.Legend.IsVisible)
         Assert.Equal(ZedGraph.LegendPos.BottomFlushLeft, graph.Legend.Position)
-        Assert.Equal({"1", "0", "2", "4"}, graph.GraphObjList.OfType(Of ZedGraph.TextObj).Select(Function(t) t.Text))
+        Dim labels = graph.GraphObjList.OfType(Of ZedGraph.TextObj)()
+        Assert.Equal({"1", "0", "2", "4"}, labels.Select(Function(t) t.Text))
+        Assert.Equal({1.0, 2, 3, 4}, labels.Select(Function(t) Math.Round(t.Location.X)))
     End Sub
 
     <Fact>

@@ -89,6 +89,7 @@ Namespace AxMSChart20Lib
                 Next
             End If
             Graph.AxisChange()
+            pane.XAxis.Scale.SetupScaleData(pane, pane.XAxis)
             ' Value labels stand above the bars of each series that asks for them outside.
             Dim bars = pane.CurveList.OfType(Of BarItem)().ToList()
             For Each bar As BarItem In bars
