@@ -20,7 +20,7 @@ Namespace FlexFlow
         ''' hour, oldest first: the hour of the day and the units finished in it.
         ''' </summary>
         Public Shared Function GetUnitThroughPut(ByVal station As Object, ByVal hours As Integer) As KeyValueCollection
-            Dim finished = If(File.Exists(UnitLogFile), File.ReadAllLines(UnitLogFile), New String() {}).Where(Function(line) line.Trim <> "").Select(Function(line) CDate(line))
+            Dim finished = If(File.Exists(UnitLogFile), File.ReadAllLines(UnitLogFile), New String() {}).Where(Function(line) line.Trim <> "").Select(Function(line) CDate(line)).ToArray()
             Dim hourStart As Date = Now
             hourStart = hourStart.Date.AddHours(hourStart.Hour - hours)
             GetUnitThroughPut = New KeyValueCollection

@@ -92,10 +92,11 @@ Namespace AxMSChart20Lib
             pane.XAxis.Scale.SetupScaleData(pane, pane.XAxis)
             ' Value labels stand above the bars of each series that asks for them outside.
             Dim bars = pane.CurveList.OfType(Of BarItem)().ToList()
+            Dim handler As New ValueHandler(pane, False)
             For Each bar As BarItem In bars
                 If CType(bar.Tag, MSChart20Lib.Series).DataPoints.Item(-1).DataPointLabel.LocationType <> MSChart20Lib.VtChLabelLocationType.VtChLabelLocationTypeOutside Then Continue For
                 For point As Integer = 0 To bar.Points.Count - 1
-                    Dim x As Double = New ValueHandler(pane, False).BarCenterValue(bar, bar.GetBarWidth(pane), point, bar.Points(point).X, bars.IndexOf(bar))
+                    Dim x As Double = handler.BarCenterValue(bar, bar.GetBarWidth(pane), point, bar.Points(point).X, bars.IndexOf(bar))
                     Dim label As New TextObj(CStr(bar.Points(point).Y), x, bar.Points(point).Y, CoordType.AxisXYScale, AlignH.Center, AlignV.Bottom)
                     label.FontSpec.Border.IsVisible = False
                     label.FontSpec.Fill.IsVisible = False
