@@ -351,7 +351,7 @@ Public Class EfficiencyChart
             Dim temp As Integer
             Dim sh As KeyValue
             Dim sr As KeyValueCollection
-            If Now.Hour - m_EnterTime.Hour >= 1 OrElse DateDiff(DateInterval.Hour, m_EnterTime, Now) >= 1 Then
+            If Now.Hour <> m_EnterTime.Hour OrElse DateDiff(DateInterval.Hour, m_EnterTime, Now) >= 1 Then
                 m_EnterTime = Now
                 m_ValueHashtable.Clear()
                 SetChartData()

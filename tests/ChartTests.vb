@@ -134,10 +134,16 @@ Public Class ChartTests
     <Fact>
     Public Sub FirstRefreshInANewClockHourRebuildsTheWholeGrid()
         Open()
+        Dim entered As FieldInfo = GetType(EfficiencyChart.EfficiencyChart).GetField("m_EnterTime", BindingFlags.NonPublic Or BindingFlags.Instance)
         Finish(2) : Finish(0)
-        GetType(EfficiencyChart.EfficiencyChart).GetField("m_EnterTime", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Chart, Now.AddHours(-1))
+        entered.SetValue(Chart, Now.AddHours(-1))
         Station.RaiseLastTGFinish()
         Assert.Equal({1, 1}, {Produced(2), Produced(4)})
+        ' A window built in a clock hour of a larger number, as at 23:00 before midnight, is rebuilt too.
+        Finish(3)
+        entered.SetValue(Chart, ThisHour.AddHours(1))
+        Station.RaiseLastTGFinish()
+        Assert.Equal(1, Produced(1))
     End Sub
 
     <Fact>
