@@ -155,26 +155,29 @@ Public Class EfficiencyChart
             ' Cancelling the dialog leaves FileName empty, which skips the save.
             If ChartFile <> "" Then
                 If (Win32ClipboardAPI.OpenClipboard(Nothing) <> 0) Then
+                    Try
 
-                    ' Determine if clipboard contains data in the CF_BITMAP format.
-                    If (Win32ClipboardAPI.IsClipboardFormatAvailable(Win32ClipboardAPI.CF_BITMAP) <> 0) Then
+                        ' Determine if clipboard contains data in the CF_BITMAP format.
+                        If (Win32ClipboardAPI.IsClipboardFormatAvailable(Win32ClipboardAPI.CF_BITMAP) <> 0) Then
 
-                        ' Get a handle to the bitmap data stored in the Clipboard.
-                        ClpHandle = GetClipboardData(Win32ClipboardAPI.CF_BITMAP)
-                        If ClpHandle <> IntPtr.Zero Then
+                            ' Get a handle to the bitmap data stored in the Clipboard.
+                            ClpHandle = GetClipboardData(Win32ClipboardAPI.CF_BITMAP)
+                            If ClpHandle <> IntPtr.Zero Then
 
-                            ' The clipboard keeps ownership of this handle, so only the Bitmap
-                            ' made from it is disposed.
-                            BitmapImage = Image.FromHbitmap(ClpHandle)
+                                ' The clipboard keeps ownership of this handle, so only the Bitmap
+                                ' made from it is disposed.
+                                BitmapImage = Image.FromHbitmap(ClpHandle)
 
-                            picChart.Image = BitmapImage
-                            picChart.Image.Save(ChartFile)
+                                picChart.Image = BitmapImage
+                                picChart.Image.Save(ChartFile, If(ChartFile.ToLower.EndsWith(".bmp"), Imaging.ImageFormat.Bmp, If(ChartFile.ToLower.EndsWith(".gif"), Imaging.ImageFormat.Gif, Imaging.ImageFormat.Jpeg)))
 
-                            BitmapImage.Dispose()
-                            picChart.Dispose()
-                            Win32ClipboardAPI.CloseClipboard()
+                                BitmapImage.Dispose()
+                                picChart.Image = Nothing
+                            End If
                         End If
-                    End If
+                    Finally
+                        Win32ClipboardAPI.CloseClipboard()
+                    End Try
                 End If
             End If
         Catch ex As Exception
@@ -393,20 +396,21 @@ Public Class EfficiencyChart
             MSCEffChart.EditCopy()
             System.Windows.Forms.Application.DoEvents()
             If (Win32ClipboardAPI.OpenClipboard(Nothing) <> 0) Then
-                ' Determine if clipboard contains data in the CF_BITMAP format.
-                If (Win32ClipboardAPI.IsClipboardFormatAvailable(Win32ClipboardAPI.CF_BITMAP) <> 0) Then
+                Try
+                    ' Determine if clipboard contains data in the CF_BITMAP format.
+                    If (Win32ClipboardAPI.IsClipboardFormatAvailable(Win32ClipboardAPI.CF_BITMAP) <> 0) Then
 
-                    ' Get a handle to the bitmap data stored in the Clipboard.
-                    ClpHandle = GetClipboardData(Win32ClipboardAPI.CF_BITMAP)
-                    If ClpHandle <> IntPtr.Zero Then
-                        BitmapImage = Image.FromHbitmap(ClpHandle)
-                        e.Graphics.DrawImage(BitmapImage, 0, 0)
-                        BitmapImage.Dispose()
-
-
-                        Win32ClipboardAPI.CloseClipboard()
+                        ' Get a handle to the bitmap data stored in the Clipboard.
+                        ClpHandle = GetClipboardData(Win32ClipboardAPI.CF_BITMAP)
+                        If ClpHandle <> IntPtr.Zero Then
+                            BitmapImage = Image.FromHbitmap(ClpHandle)
+                            e.Graphics.DrawImage(BitmapImage, 0, 0)
+                            BitmapImage.Dispose()
+                        End If
                     End If
-                End If
+                Finally
+                    Win32ClipboardAPI.CloseClipboard()
+                End Try
             End If
         Catch ex As Exception
             m_oErrForm.RaiseError(ex, "", "EfficiencyChart.PrintDocument1_PrintPage")

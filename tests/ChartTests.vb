@@ -177,15 +177,11 @@ Public Class ChartTests
     End Sub
 
     <Fact>
-    Public Sub SaveChartWritesTheChosenFileEachTimeAndCancelWritesNothing()
+    Public Sub SaveChartWritesTheChosenFileEachTimeCancelWritesNothingAndAFailedSaveClosesTheClipboard()
         Open()
         For Each name As String In {"first.jpg", "second.bmp"}
             Dim chosen As String = Path.GetFullPath(name)
-            Answer(Sub(dialog)
-                       AllControls(dialog).OfType(Of ComboBox).First(Function(c) c.Text = "").Text = chosen
-                       Button(dialog, "Save").PerformClick()
-                   End Sub)
-            Raise(Chart.lblSave, "OnClick")
+            SaveAs(chosen)
             Using saved As Image = Image.FromFile(chosen)
                 Assert.Equal(Chart.MSCEffChart.Size, saved.Size)
             End Using
@@ -194,7 +190,20 @@ Public Class ChartTests
         Raise(Chart.lblSave, "OnClick")
         Assert.Equal(2, Directory.GetFiles(".").Count(Function(f) f.EndsWith(".jpg") OrElse f.EndsWith(".bmp")))
         Assert.Equal("", ErrorShown())
+        SaveAs("/proc/chart.jpg")
+        Assert.Contains("lblSave_Click", ErrorShown())
+        Assert.False(CloseClipboard(), "the clipboard was left open")
     End Sub
+
+    Private Sub SaveAs(ByVal chosen As String)
+        Answer(Sub(dialog)
+                   AllControls(dialog).OfType(Of ComboBox).First(Function(c) c.Text = "").Text = chosen
+                   Button(dialog, "Save").PerformClick()
+               End Sub)
+        Raise(Chart.lblSave, "OnClick")
+    End Sub
+
+    Private Declare Function CloseClipboard Lib "user32" () As Boolean
 
     <Fact>
     Public Sub HoverRaisesOneLabelAndLeavingResetsIt()
