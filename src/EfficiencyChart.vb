@@ -65,7 +65,7 @@ Public Class EfficiencyChart
     ''' label, target, produced).
     ''' </summary>
     Private m_QtyProcessed As Object(,)
-    Private m_FromHoursAgos As Integer
+    Private m_FromHoursAgo As Integer
     Private m_oErrForm As IFFErrorMessageForm = ErrorMessageFormLoader.GetErrorMessageForm
     Private m_DashboardData As DashboardData
     Private StoredNo As Integer = 0
@@ -351,9 +351,9 @@ Public Class EfficiencyChart
     Private Sub RefreshChartData(Optional ByVal NoOfUnit As Integer = 1)
         Try
             Dim Now As Date = Date.Now
-            Dim temp As Integer
-            Dim sh As KeyValue
-            Dim sr As KeyValueCollection
+            Dim LastCount As Integer
+            Dim HourCount As KeyValue
+            Dim ThroughPut As KeyValueCollection
             If Now.Hour <> m_EnterTime.Hour OrElse DateDiff(DateInterval.Hour, m_EnterTime, Now) >= 1 Then
                 m_EnterTime = Now
                 m_ValueHashtable.Clear()
@@ -362,17 +362,17 @@ Public Class EfficiencyChart
                 If m_FirstLoaded = True Then
                     SetChartData()
                 Else
-                    sr = New KeyValueCollection
-                    sh = New KeyValue
+                    ThroughPut = New KeyValueCollection
+                    HourCount = New KeyValue
                     ' Asks for one hour of throughput. Only the value of the last item returned is
                     ' kept.
-                    sr = FlexFlowMgr.GetUnitThroughPut(Nothing, 1)
-                    For Each sh In sr
-                        temp = CInt(sh.Value)
-                    Next sh
+                    ThroughPut = FlexFlowMgr.GetUnitThroughPut(Nothing, 1)
+                    For Each HourCount In ThroughPut
+                        LastCount = CInt(HourCount.Value)
+                    Next HourCount
                     ' The last row is the current hour, so only its produced column changes.
-                    m_QtyProcessed(m_QtyProcessed.GetUpperBound(0), 2) = temp
-                    m_ValueHashtable(m_QtyProcessed.GetUpperBound(0)) = temp
+                    m_QtyProcessed(m_QtyProcessed.GetUpperBound(0), 2) = LastCount
+                    m_ValueHashtable(m_QtyProcessed.GetUpperBound(0)) = LastCount
 
                     MSCEffChart.Refresh()
                     ' The grid is assigned again so the chart picks up the changed cell.
@@ -445,45 +445,45 @@ Public Class EfficiencyChart
         Try
 
 
-            Dim sr As New KeyValueCollection
-            Dim sh As New KeyValue
-            Dim temp As String
-            Dim temp2 As Integer
+            Dim ThroughPut As New KeyValueCollection
+            Dim HourCount As New KeyValue
+            Dim HoursSetting As String
+            Dim Row As Integer
 
-            temp = ConfigurationMgr.GetStationConfigSetting("NOOFHOURS", "DASHBOARDNAME")
-            If IsNumeric(temp) = True Then
-                m_FromHoursAgos = CType(temp, Integer)
+            HoursSetting = ConfigurationMgr.GetStationConfigSetting("NOOFHOURS", "DASHBOARDNAME")
+            If IsNumeric(HoursSetting) = True Then
+                m_FromHoursAgo = CType(HoursSetting, Integer)
             Else
-                m_FromHoursAgos = 8
+                m_FromHoursAgo = 8
             End If
             ' The grid is sized only on the first build, and later rebuilds reuse it. With
             ' NOOFHOURS = 8 this is ReDim(9, 2): rows 0 to 9 and columns 0 to 2, so 10 rows by 3
             ' columns.
             If m_FirstLoaded = True Then
-                ReDim m_QtyProcessed(m_FromHoursAgos + 1, 2)
+                ReDim m_QtyProcessed(m_FromHoursAgo + 1, 2)
             End If
 
-            sr = FlexFlowMgr.GetUnitThroughPut(Nothing, m_FromHoursAgos)
+            ThroughPut = FlexFlowMgr.GetUnitThroughPut(Nothing, m_FromHoursAgo)
 
-            temp2 = 0
+            Row = 0
 
             ' Row 0 holds text headings, so MSChart can use them as series names while the numeric
             ' rows are plotted.
-            m_QtyProcessed(temp2, 0) = ConfigurationMgr.GetLabelTextFromCode(1200043)
-            m_QtyProcessed(temp2, 1) = ConfigurationMgr.GetLabelTextFromCode(1200200)
-            m_QtyProcessed(temp2, 2) = ConfigurationMgr.GetLabelTextFromCode(1200201)
+            m_QtyProcessed(Row, 0) = ConfigurationMgr.GetLabelTextFromCode(1200043)
+            m_QtyProcessed(Row, 1) = ConfigurationMgr.GetLabelTextFromCode(1200200)
+            m_QtyProcessed(Row, 2) = ConfigurationMgr.GetLabelTextFromCode(1200201)
 
-            For Each sh In sr
-                temp2 += 1
+            For Each HourCount In ThroughPut
+                Row += 1
 
                 ' A key of 14 becomes the label "14:00".
-                m_QtyProcessed(temp2, 0) = sh.Key & ":00"
+                m_QtyProcessed(Row, 0) = HourCount.Key & ":00"
                 ' Every hour shows the same target, read from the station setting.
-                m_QtyProcessed(temp2, 1) = ConfigurationMgr.GetStationConfigSetting("TARGET", "DASHBOARDNAME")
-                m_QtyProcessed(temp2, 2) = sh.Value
-            Next sh
-            ' temp2 is now the index of the last row written. If no rows came back, it is still 0.
-            m_ValueHashtable.Add(temp2, sh.Value)
+                m_QtyProcessed(Row, 1) = ConfigurationMgr.GetStationConfigSetting("TARGET", "DASHBOARDNAME")
+                m_QtyProcessed(Row, 2) = HourCount.Value
+            Next HourCount
+            ' Row is now the index of the last row written. If no rows came back, it is still 0.
+            m_ValueHashtable.Add(Row, HourCount.Value)
             MSCEffChart.ChartData = m_QtyProcessed
             With MSCEffChart
                 .Legend.Location.LocationType = MSChart20Lib.VtChLocationType.VtChLocationTypeBottomLeft
