@@ -256,16 +256,16 @@ Public Class EfficiencyChart
             If Me.MSCEffChart.chartType = MSChart20Lib.VtChChartType.VtChChartType2dBar Then
                 Me.MSCEffChart.chartType = MSChart20Lib.VtChChartType.VtChChartType2dCombination
                 With Me.MSCEffChart.Plot
-                    .SeriesCollection(CShort(1)).SeriesType = MSChart20Lib.VtChSeriesType.VtChSeriesType2dLine
-                    .SeriesCollection(CShort(2)).SeriesType = MSChart20Lib.VtChSeriesType.VtChSeriesType2dBar
-                    .SeriesCollection(CShort(1)).DataPoints.Item(-1).Brush.FillColor.Set(255, 0, 0)
+                    .SeriesCollection(1).SeriesType = MSChart20Lib.VtChSeriesType.VtChSeriesType2dLine
+                    .SeriesCollection(2).SeriesType = MSChart20Lib.VtChSeriesType.VtChSeriesType2dBar
+                    .SeriesCollection(1).DataPoints.Item(-1).Brush.FillColor.Set(255, 0, 0)
                 End With
             Else
                 Me.MSCEffChart.chartType = MSChart20Lib.VtChChartType.VtChChartType2dBar
                 With Me.MSCEffChart.Plot
-                    .SeriesCollection(CShort(1)).SeriesType = MSChart20Lib.VtChSeriesType.VtChSeriesType2dLine
-                    .SeriesCollection(CShort(2)).SeriesType = MSChart20Lib.VtChSeriesType.VtChSeriesType2dBar
-                    .SeriesCollection(CShort(1)).DataPoints.Item(-1).Brush.FillColor.Set(0, 128, 255)
+                    .SeriesCollection(1).SeriesType = MSChart20Lib.VtChSeriesType.VtChSeriesType2dLine
+                    .SeriesCollection(2).SeriesType = MSChart20Lib.VtChSeriesType.VtChSeriesType2dBar
+                    .SeriesCollection(1).DataPoints.Item(-1).Brush.FillColor.Set(0, 128, 255)
                 End With
             End If
 
@@ -362,8 +362,6 @@ Public Class EfficiencyChart
                 If m_FirstLoaded = True Then
                     SetChartData()
                 Else
-                    ThroughPut = New KeyValueCollection
-                    HourCount = New KeyValue
                     ' Asks for one hour of throughput. Only the value of the last item returned is
                     ' kept.
                     ThroughPut = FlexFlowMgr.GetUnitThroughPut(Nothing, 1)
@@ -445,7 +443,7 @@ Public Class EfficiencyChart
         Try
 
 
-            Dim ThroughPut As New KeyValueCollection
+            Dim ThroughPut As KeyValueCollection
             Dim HourCount As New KeyValue
             Dim HoursSetting As String
             Dim Row As Integer
@@ -498,7 +496,7 @@ Public Class EfficiencyChart
                 .Axis(MSChart20Lib.VtChAxisId.VtChAxisIdY).AxisTitle.Text = ConfigurationMgr.GetLabelTextFromCode(1200201)
 
                 ' Value labels for the produced bars are drawn outside each bar.
-                .SeriesCollection.Item(CShort(2)).DataPoints.Item(-1).DataPointLabel.LocationType = MSChart20Lib.VtChLabelLocationType.VtChLabelLocationTypeOutside
+                .SeriesCollection.Item(2).DataPoints.Item(-1).DataPointLabel.LocationType = MSChart20Lib.VtChLabelLocationType.VtChLabelLocationTypeOutside
             End With
 
             m_FirstLoaded = False
